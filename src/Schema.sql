@@ -1,0 +1,291 @@
+-- Back-office POS database for POSConvertDataFromMPOS: every table the library reads or writes,
+-- with the names its SQL uses. Flags and statuses are INT, money and quantities DECIMAL.
+-- Run it on an empty MariaDB/MySQL database (see README).
+
+CREATE TABLE Session (
+  SessionID INT NOT NULL, ComputerID INT NOT NULL, SessionUDDID VARCHAR(50) NOT NULL DEFAULT '',
+  OpenStaffID INT NOT NULL DEFAULT 0, CloseStaffID INT NOT NULL DEFAULT 0,
+  OpenSessionDateTime DATETIME NULL, CloseSessionDateTime DATETIME NULL, SessionDate DATE NOT NULL,
+  OpenSessionAmount DECIMAL(18,4) NOT NULL DEFAULT 0, CloseSessionAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ProductLevelID INT NOT NULL DEFAULT 0, SessionUpdateDate DATETIME NULL, IsEndDaySession INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (SessionID, ComputerID)
+);
+
+CREATE TABLE SessionEndDayDetail (
+  SessionDate DATE NOT NULL, ProductLevelID INT NOT NULL, IsEndDay INT NOT NULL DEFAULT 0,
+  EndDayStaffID INT NOT NULL DEFAULT 0, EndDayDateTime DATETIME NULL, TotalReceipt INT NOT NULL DEFAULT 0,
+  TotalPayPrice DECIMAL(18,4) NOT NULL DEFAULT 0, EndDayComputerID INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (SessionDate, ProductLevelID)
+);
+
+CREATE TABLE SessionEndTerminalDetail (
+  SessionDate DATE NOT NULL, ProductLevelID INT NOT NULL, ComputerID INT NOT NULL, IsEndTerminal INT NOT NULL DEFAULT 0,
+  EndTerminalStaffID INT NOT NULL DEFAULT 0, EndTerminalDateTime DATETIME NULL, TotalReceipt INT NOT NULL DEFAULT 0,
+  TotalPayPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (SessionDate, ProductLevelID, ComputerID)
+);
+
+CREATE TABLE SessionEndTerminal_ReimportLog (
+  LogID INT NOT NULL, SessionDate DATE NOT NULL, ProductLevelID INT NOT NULL, ComputerID INT NOT NULL,
+  NewEndTerminalDateTime DATETIME NULL, NewTotalReceipt INT NOT NULL DEFAULT 0, NewTotalPayPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  LastEndTerminalDateTime DATETIME NULL, LastTotalReceipt INT NOT NULL DEFAULT 0, LastTotalPayPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReimportTime DATETIME NULL,
+  PRIMARY KEY (LogID, SessionDate, ProductLevelID, ComputerID)
+);
+
+CREATE TABLE SessionSaleSummaryDetail (
+  SessionDate DATE NOT NULL, ProductLevelID INT NOT NULL, TotalSaleReceipt INT NOT NULL DEFAULT 0,
+  TotalSalePrice DECIMAL(18,4) NOT NULL DEFAULT 0, TotalVoidReceipt INT NOT NULL DEFAULT 0,
+  TotalVoidSalePrice DECIMAL(18,4) NOT NULL DEFAULT 0, EndDayStatus INT NOT NULL DEFAULT 0, UpdateDate DATETIME NULL,
+  PRIMARY KEY (SessionDate, ProductLevelID)
+);
+
+CREATE TABLE OrderTransaction (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, ReserveTime DATETIME NULL, ReserveStaffID INT NOT NULL DEFAULT 0,
+  OpenTime DATETIME NULL, OpenStaffID INT NOT NULL DEFAULT 0, PaidTime DATETIME NULL, PaidStaffID INT NOT NULL DEFAULT 0,
+  CloseTime DATETIME NULL, CommStaffID INT NOT NULL DEFAULT 0, OtherPercentDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OtherAmountDiscount DECIMAL(18,4) NOT NULL DEFAULT 0, TransactionStatusID INT NOT NULL DEFAULT 0, SaleMode INT NOT NULL DEFAULT 0,
+  TransactionName VARCHAR(100) NOT NULL DEFAULT '', QueueName VARCHAR(100) NOT NULL DEFAULT '', NoCustomer INT NOT NULL DEFAULT 0,
+  NoCustomerWhenOpen INT NOT NULL DEFAULT 0, DocType INT NOT NULL DEFAULT 0, ReceiptYear INT NOT NULL DEFAULT 0,
+  ReceiptMonth INT NOT NULL DEFAULT 0, ReceiptID INT NOT NULL DEFAULT 0, SaleDate DATE NULL, ShopID INT NOT NULL DEFAULT 0,
+  StockInvID INT NOT NULL DEFAULT 0, TransactionVAT DECIMAL(18,4) NOT NULL DEFAULT 0, TransactionExcludeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ServiceCharge DECIMAL(18,4) NOT NULL DEFAULT 0, ServiceChargeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OtherIncome DECIMAL(18,4) NOT NULL DEFAULT 0, OtherIncomeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionVATAble DECIMAL(18,4) NOT NULL DEFAULT 0, ReceiptProductRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReceiptSalePrice DECIMAL(18,4) NOT NULL DEFAULT 0, ReceiptPayPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReceiptDiscount DECIMAL(18,4) NOT NULL DEFAULT 0, ReceiptTotalAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  VATPercent DECIMAL(9,4) NOT NULL DEFAULT 0, ServiceChargePercent DECIMAL(9,4) NOT NULL DEFAULT 0,
+  IsCalculateServiceCharge INT NOT NULL DEFAULT 0, SessionID INT NOT NULL DEFAULT 0, CloseComputerID INT NOT NULL DEFAULT 0,
+  VoidStaffID INT NOT NULL DEFAULT 0, VoidReason VARCHAR(255) NOT NULL DEFAULT '', VoidTime DATETIME NULL,
+  MemberDiscountID INT NOT NULL DEFAULT 0, MemberPriceDiscountID INT NOT NULL DEFAULT 0, MemberPriceGroupID INT NOT NULL DEFAULT 0,
+  StaffDiscountID INT NOT NULL DEFAULT 0, StaffPriceGroupID INT NOT NULL DEFAULT 0, CouponDiscountID INT NOT NULL DEFAULT 0,
+  CouponDiscountTypeID INT NOT NULL DEFAULT 0, CalculateProductFromMainPrice INT NOT NULL DEFAULT 0, HasOrder INT NOT NULL DEFAULT 0,
+  NoPrintBillDetail INT NOT NULL DEFAULT 0, BillDetailReferenceNo INT NOT NULL DEFAULT 0, CallForCheckBill INT NOT NULL DEFAULT 0,
+  TransactionNote TEXT NULL, CurrentAccessComputer INT NOT NULL DEFAULT 0, UpdateDate DATETIME NULL, BeginTime DATETIME NULL,
+  EndTime DATETIME NULL, PrintWarningTime DATETIME NULL, PrintBeginTime INT NOT NULL DEFAULT 0, AlreadyCalculateStock INT NOT NULL DEFAULT 0,
+  AlreadyExportToHQ INT NOT NULL DEFAULT 0, TableID INT NOT NULL DEFAULT 0, IsSplitTransaction INT NOT NULL DEFAULT 0,
+  IsFromOtherTransaction INT NOT NULL DEFAULT 0, ReferenceNo VARCHAR(50) NOT NULL DEFAULT '', FromDepositTransactionID INT NOT NULL DEFAULT 0,
+  FromDepositComputerID INT NOT NULL DEFAULT 0, EJ_SaleTransaction TEXT NULL, EJ_VoidTransaction TEXT NULL,
+  TransactionUDDID VARCHAR(50) NOT NULL DEFAULT '', ReceiptNo VARCHAR(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (TransactionID, ComputerID), KEY (TransactionUDDID), KEY (ShopID, SaleDate)
+);
+
+-- The front terminal's copy of OrderTransaction; the import reads its fields to decide whether
+-- OrderTransaction gets its ReceiptNo.
+CREATE TABLE OrderTransactionFront (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, ReceiptNo VARCHAR(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE OrderDetail (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, OrderDetailID INT NOT NULL, ProductID INT NOT NULL DEFAULT 0,
+  ProductSetType INT NOT NULL DEFAULT 0, OrderStatusID INT NOT NULL DEFAULT 0, SaleMode INT NOT NULL DEFAULT 0,
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0, Price DECIMAL(18,4) NOT NULL DEFAULT 0, RetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  MinimumPrice DECIMAL(18,4) NOT NULL DEFAULT 0, Comment VARCHAR(255) NULL, OtherFoodName VARCHAR(100) NOT NULL DEFAULT '',
+  OtherProductGroupID INT NOT NULL DEFAULT 0, DiscountAllow INT NOT NULL DEFAULT 0, ProductTotalPriceRoundingType INT NOT NULL DEFAULT 0,
+  PrinterID VARCHAR(50) NOT NULL DEFAULT '', PrintGroup INT NOT NULL DEFAULT 0, PromotionPriceID INT NOT NULL DEFAULT 0,
+  PromotionNPriceID INT NOT NULL DEFAULT 0, OrderStaffID INT NOT NULL DEFAULT 0, OrderComputerID INT NOT NULL DEFAULT 0,
+  OrderTableID INT NOT NULL DEFAULT 0, VoidStaffID INT NOT NULL DEFAULT 0, VATType INT NOT NULL DEFAULT 0,
+  NoPrintBill INT NOT NULL DEFAULT 0, NoRePrintOrder INT NOT NULL DEFAULT 0, StaffID INT NOT NULL DEFAULT 0,
+  SubRoomID INT NOT NULL DEFAULT 0, StartTime DATETIME NULL, DurationTime INT NOT NULL DEFAULT 0,
+  HasServiceCharge INT NOT NULL DEFAULT 0, PrintStatus INT NOT NULL DEFAULT 0, ProcessID INT NOT NULL DEFAULT 0,
+  SubmitOrderDateTime DATETIME NULL,
+  PRIMARY KEY (TransactionID, ComputerID, OrderDetailID)
+);
+
+CREATE TABLE OrderDiscountDetail (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, OrderDetailID INT NOT NULL, FoodID INT NOT NULL DEFAULT 0,
+  MemberDiscount DECIMAL(18,4) NOT NULL DEFAULT 0, StaffDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  CouponDiscount DECIMAL(18,4) NOT NULL DEFAULT 0, OtherPercentDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  EachProductOtherDiscount DECIMAL(18,4) NOT NULL DEFAULT 0, VoucherDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  PricePromotionDiscount DECIMAL(18,4) NOT NULL DEFAULT 0, SalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0, TotalPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID, OrderDetailID)
+);
+
+CREATE TABLE OrderPromotionDiscountDetail (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, OrderDetailID INT NOT NULL, TypeID INT NOT NULL DEFAULT 0,
+  PriceGroupID INT NOT NULL DEFAULT 0, DiscountNo INT NOT NULL DEFAULT 0, LinkID INT NOT NULL DEFAULT 0,
+  VoucherID INT NOT NULL DEFAULT 0, CalculateOrder INT NOT NULL DEFAULT 0, OtherPercentDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  DiscountPrice DECIMAL(18,4) NOT NULL DEFAULT 0, PriceAfterDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE OrderSpaProductSetLinkDetail (
+  OrderDetailID INT NOT NULL, TransactionID INT NOT NULL, ComputerID INT NOT NULL, ProductID INT NOT NULL DEFAULT 0,
+  OrderLinkID INT NOT NULL DEFAULT 0, CommissionPrice DECIMAL(18,4) NOT NULL DEFAULT 0, CommissionPriceVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  PGroupID INT NOT NULL DEFAULT 0, SetGroupNo INT NOT NULL DEFAULT 0, AmountInFlexiblePerUnit INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID, OrderDetailID)
+);
+
+CREATE TABLE OrderProductLinkDetail (
+  OrderDetailID INT NOT NULL, TransactionID INT NOT NULL, ComputerID INT NOT NULL, ProductID INT NOT NULL DEFAULT 0,
+  OrderLinkID INT NOT NULL DEFAULT 0, PGroupID INT NOT NULL DEFAULT 0, SetGroupNo INT NOT NULL DEFAULT 0,
+  AmountInFlexiblePerUnit INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID, OrderDetailID)
+);
+
+CREATE TABLE OrderCommentDetail (
+  OrderDetailID INT NOT NULL, TransactionID INT NOT NULL, ComputerID INT NOT NULL, CommentID INT NOT NULL,
+  CommentCode VARCHAR(50) NOT NULL DEFAULT '', Amount INT NOT NULL DEFAULT 0, ShopID INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID, OrderDetailID, CommentID)
+);
+
+CREATE TABLE OrderCommentWithPriceDetail (
+  OrderDetailID INT NOT NULL, TransactionID INT NOT NULL, ComputerID INT NOT NULL, ProductID INT NOT NULL DEFAULT 0,
+  ProductSetType INT NOT NULL DEFAULT 0, OrderLinkID INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID, OrderDetailID)
+);
+
+CREATE TABLE OrderTransactionOtherIncomeDetail (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE EDC_PaymentInfo (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE PayDetail (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, PayDetailID INT NOT NULL, PayTypeID INT NOT NULL DEFAULT 0,
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0, SmartCardID INT NOT NULL DEFAULT 0, SmartCardType INT NOT NULL DEFAULT 0,
+  CardProductLevelID INT NOT NULL DEFAULT 0, CreditCardNo VARCHAR(50) NOT NULL DEFAULT '', ExpireMonth INT NOT NULL DEFAULT 0,
+  ExpireYear INT NOT NULL DEFAULT 0, ChequeNumber VARCHAR(50) NOT NULL DEFAULT '', ChequeDate DATE NULL,
+  BankName INT NOT NULL DEFAULT 0, CreditCardType INT NOT NULL DEFAULT 0, PaidByName VARCHAR(100) NOT NULL DEFAULT '',
+  Paid INT NOT NULL DEFAULT 0, PaymentVAT DECIMAL(18,4) NOT NULL DEFAULT 0, PrepaidDiscountPercent DECIMAL(9,4) NOT NULL DEFAULT 0,
+  IsFromEDC INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID, PayDetailID)
+);
+
+CREATE TABLE PayByVoucher (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, VoucherID INT NOT NULL DEFAULT 0, VoucherTypeID INT NOT NULL DEFAULT 0,
+  VoucherComputerID INT NOT NULL DEFAULT 0, CouponVoucherNo VARCHAR(50) NOT NULL DEFAULT '', ReuseCoupon INT NOT NULL DEFAULT 0,
+  ReferenceNo VARCHAR(50) NOT NULL DEFAULT '', OriginalAmount DECIMAL(18,4) NOT NULL DEFAULT 0, UsedAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  IsSale INT NOT NULL DEFAULT 0, TypeID INT NOT NULL DEFAULT 0, PriceGroupID INT NOT NULL DEFAULT 0, AlreadyExportToHQ INT NOT NULL DEFAULT 0,
+  KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE QuestionDefineDetail (
+  OrderDetailID INT NOT NULL DEFAULT 0, TransactionID INT NOT NULL, ComputerID INT NOT NULL, QDDID INT NOT NULL,
+  OptionID INT NOT NULL DEFAULT 0, QDVText VARCHAR(255) NULL, QDVValue DECIMAL(18,4) NOT NULL DEFAULT 0, QDVDate DATETIME NULL,
+  KEY (TransactionID, ComputerID)
+);
+
+CREATE TABLE CashOutOrderTransaction (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, CashOutUDDID VARCHAR(50) NOT NULL DEFAULT '', SessionID INT NOT NULL DEFAULT 0,
+  CashOutDate DATE NULL, CashOutStaffID INT NOT NULL DEFAULT 0, CashOutDateTime DATETIME NULL,
+  TotalCashOutPrice DECIMAL(18,4) NOT NULL DEFAULT 0, TransactionStatusID INT NOT NULL DEFAULT 0, CashMovement INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0, DocType INT NOT NULL DEFAULT 0, ReceiptYear INT NOT NULL DEFAULT 0, ReceiptMonth INT NOT NULL DEFAULT 0,
+  ReceiptID INT NOT NULL DEFAULT 0, ReceiptNo VARCHAR(50) NOT NULL DEFAULT '', TransactionNote TEXT NULL,
+  CashOutReference VARCHAR(50) NOT NULL DEFAULT '', VoidStaffID INT NOT NULL DEFAULT 0, VoidReason VARCHAR(255) NOT NULL DEFAULT '',
+  VoidDateTime DATETIME NULL, UpdateDate DATETIME NULL,
+  PRIMARY KEY (TransactionID, ComputerID), KEY (CashOutUDDID)
+);
+
+CREATE TABLE CashOutOrderDetail (
+  TransactionID INT NOT NULL, ComputerID INT NOT NULL, OrderDetailID INT NOT NULL, ProductID INT NOT NULL DEFAULT 0,
+  ProductCode VARCHAR(50) NOT NULL DEFAULT '', ProductName VARCHAR(100) NOT NULL DEFAULT '',
+  CashOutPrice DECIMAL(18,4) NOT NULL DEFAULT 0, CashOutType INT NOT NULL DEFAULT 0, OrderStatusID INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID, OrderDetailID)
+);
+
+CREATE TABLE CashOutProducts (
+  ProductID INT NOT NULL, ProductCode VARCHAR(50) NULL, ProductName VARCHAR(100) NULL, PRIMARY KEY (ProductID)
+);
+
+CREATE TABLE DiscountPriority (
+  Priority INT NOT NULL, DiscounTypeID INT NOT NULL, PRIMARY KEY (Priority)
+);
+
+CREATE TABLE PromotionPriceGroup (
+  PriceGroupID INT NOT NULL, DiscountAmount DECIMAL(18,4) NOT NULL DEFAULT 0, PRIMARY KEY (PriceGroupID)
+);
+
+CREATE TABLE ProductPrice (
+  ProductID INT NOT NULL, SaleMode INT NOT NULL DEFAULT 1, FromDate DATE NOT NULL, ToDate DATE NOT NULL,
+  ProductPrice DECIMAL(18,4) NOT NULL DEFAULT 0, PRIMARY KEY (ProductID, SaleMode, FromDate)
+);
+
+CREATE TABLE VoucherDetail (
+  VoucherHeader VARCHAR(50) NOT NULL, VoucherTypeID INT NOT NULL DEFAULT 0, ReuseCoupon INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (VoucherHeader)
+);
+
+CREATE TABLE Document (
+  DocumentID INT NOT NULL, ShopID INT NOT NULL, VendorID INT NOT NULL DEFAULT 0, VendorGroupID INT NOT NULL DEFAULT 0,
+  VendorShopID INT NOT NULL DEFAULT 0, DocumentTypeID INT NOT NULL DEFAULT 0, DocumentYear INT NOT NULL DEFAULT 0,
+  DocumentMonth INT NOT NULL DEFAULT 0, DocumentNumber INT NOT NULL DEFAULT 0, DocumentDate DATE NULL,
+  InputBy INT NOT NULL DEFAULT 0, UpdateBy INT NOT NULL DEFAULT 0, ApproveBy INT NOT NULL DEFAULT 0, VoidBy INT NOT NULL DEFAULT 0,
+  ReceiveBy INT NOT NULL DEFAULT 0, DocumentStatus INT NOT NULL DEFAULT 0, InvoiceRef VARCHAR(50) NOT NULL DEFAULT '',
+  DocumentIDRef INT NOT NULL DEFAULT 0, DocIDRefShopID INT NOT NULL DEFAULT 0, ProductLevelID INT NOT NULL DEFAULT 0,
+  ToInvID INT NOT NULL DEFAULT 0, FromInvID INT NOT NULL DEFAULT 0, FromTemplateID INT NOT NULL DEFAULT 0,
+  FromTemplateShopID INT NOT NULL DEFAULT 0, CompareAmountFromType INT NOT NULL DEFAULT 0, Remark TEXT NULL,
+  TermOfPayment INT NOT NULL DEFAULT 0, DueDate DATE NULL, DocumentHeader INT NOT NULL DEFAULT 0, CreditDay INT NOT NULL DEFAULT 0,
+  InsertDate DATETIME NULL, UpdateDate DATETIME NULL, ApproveDate DATETIME NULL, CancelDate DATETIME NULL,
+  NewSend INT NOT NULL DEFAULT 0, CurrentAccessStaff INT NOT NULL DEFAULT 0, OtherPercentDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OtherAmountDiscount DECIMAL(18,4) NOT NULL DEFAULT 0, DocumentVATType INT NOT NULL DEFAULT 0, VATPercent DECIMAL(9,4) NOT NULL DEFAULT 0,
+  DocumentBatchID INT NOT NULL DEFAULT 0, DocumentBatchShopID INT NOT NULL DEFAULT 0, AlreadyExportToHQ INT NOT NULL DEFAULT 0,
+  AlreadyExportToBranch INT NOT NULL DEFAULT 0, IsUpdateDocDetail INT NOT NULL DEFAULT 0, DocumentUDDID VARCHAR(50) NOT NULL DEFAULT '',
+  PRIMARY KEY (DocumentID, ShopID), KEY (DocumentUDDID)
+);
+
+CREATE TABLE DocDetail (
+  DocumentID INT NOT NULL, ShopID INT NOT NULL, DocDetailID INT NOT NULL, ProductID INT NOT NULL DEFAULT 0,
+  SupplierMaterialCode VARCHAR(50) NOT NULL DEFAULT '', ProductUnit INT NOT NULL DEFAULT 0, ProductAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ProductDiscount DECIMAL(18,4) NOT NULL DEFAULT 0, ProductTax DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ProductPricePerUnit DECIMAL(18,4) NOT NULL DEFAULT 0, MarkUp DECIMAL(18,4) NOT NULL DEFAULT 0,
+  PricePerUnitBeforeMark DECIMAL(18,4) NOT NULL DEFAULT 0, ProductTaxType INT NOT NULL DEFAULT 0, UnitName VARCHAR(50) NOT NULL DEFAULT '',
+  UnitSmallAmount DECIMAL(18,4) NOT NULL DEFAULT 0, RequestSmallAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  PrepareSmallAmount DECIMAL(18,4) NOT NULL DEFAULT 0, TransferSmallAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ROSmallAmount DECIMAL(18,4) NOT NULL DEFAULT 0, DefaultInCompare INT NOT NULL DEFAULT 0, UnitID INT NOT NULL DEFAULT 0,
+  ProductNetPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  PRIMARY KEY (DocumentID, ShopID, DocDetailID)
+);
+
+CREATE TABLE DocDetailTemp (
+  DocumentID INT NOT NULL, ShopID INT NOT NULL, KEY (DocumentID, ShopID)
+);
+
+CREATE TABLE Materials (
+  MaterialID INT NOT NULL, MaterialName VARCHAR(100) NOT NULL DEFAULT '', MaterialCode VARCHAR(50) NOT NULL DEFAULT '',
+  MaterialDeptID INT NOT NULL DEFAULT 0, UnitSmallID INT NOT NULL DEFAULT 0, PRIMARY KEY (MaterialID)
+);
+
+CREATE TABLE UnitRatio (
+  UnitLargeID INT NOT NULL, UnitSmallID INT NOT NULL, UnitLargeRatio DECIMAL(18,4) NOT NULL DEFAULT 1,
+  UnitSmallRatio DECIMAL(18,4) NOT NULL DEFAULT 1, Deleted INT NOT NULL DEFAULT 0, PRIMARY KEY (UnitLargeID, UnitSmallID)
+);
+
+CREATE TABLE UnitLarge (
+  UnitLargeID INT NOT NULL, UnitLargeName VARCHAR(50) NOT NULL DEFAULT '', PRIMARY KEY (UnitLargeID)
+);
+
+CREATE TABLE CompanyProfile (
+  CompanyID INT NOT NULL, CompanyVAT DECIMAL(9,4) NOT NULL DEFAULT 7, PRIMARY KEY (CompanyID)
+);
+
+CREATE TABLE Property (
+  HeadOrBranch INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PaymentTypeMaterialDocument (
+  PayTypeID INT NOT NULL, SaleDocumentTypeID INT NOT NULL DEFAULT 0, VoidDocumentTypeID INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (PayTypeID)
+);
+
+-- Tables of the stand-ins in stubs/: error log, next IDs, program properties.
+CREATE TABLE ErrorDetail (
+  ErrorID INT NOT NULL AUTO_INCREMENT, ErrorText TEXT NULL, ErrorTime DATETIME NULL, PRIMARY KEY (ErrorID)
+);
+
+CREATE TABLE MaxTransactionNo (
+  ComputerID INT NOT NULL, MaxTransactionID INT NOT NULL DEFAULT 0, PRIMARY KEY (ComputerID)
+);
+
+CREATE TABLE MaxDocumentID (
+  ShopID INT NOT NULL, MaxDocumentID INT NOT NULL DEFAULT 0, PRIMARY KEY (ShopID)
+);
+
+CREATE TABLE ProgramProperty (
+  ProgramTypeID INT NOT NULL, PropertyID INT NOT NULL, ShopID INT NOT NULL DEFAULT 0, ComputerID INT NOT NULL DEFAULT 0,
+  PropertyValue VARCHAR(255) NOT NULL DEFAULT '', PRIMARY KEY (ProgramTypeID, PropertyID, ShopID, ComputerID)
+);

@@ -1143,7 +1143,7 @@ Friend Class ConvertDataMySQL
                     Exit For
                 End If
 
-                sqlDetail.Append("('" & ReplaceSuitableStringForSQL(mposCashOutTransList(i).szCashOutNote) & "'), ")
+                sqlDetail.Append("('" & ReplaceSuitableStringForSQL(mposCashOutTransList(i).szUDDID) & "'), ")
                 countForBigData += 1
             Next
         End If

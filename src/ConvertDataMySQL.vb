@@ -979,7 +979,7 @@ Friend Class ConvertDataMySQL
 
         Return "(" & docID & ", " & docShopID & ", " & docDetailID & ", " & productID & ", " & "'" & "'" & ", " & unitSmallID & ", " & productAmount & ", " & _
                 productDiscount & ", " & productTax & ", " & productPricePerUnit & ", " & markUp & ", " & priceBeforeMark & ", " & _
-                taxType & ", '" & ReplaceSuitableStringForSQL(unitName) & "', " & unitSmallAmount & ", " & "0" & ", " & "0" & ", " & "0" & ", " & "0" & ", " & "1" & ", " & unitSmallID & ", " & _
+                taxType & ", '" & ReplaceSuitableStringForSQL(unitName) & "', " & unitSmallAmount & ", " & "0" & ", " & "0" & ", " & "0" & ", " & "0" & ", " & "1" & ", " & unitID & ", " & _
                 productNetPrice & ") "
 
     End Function

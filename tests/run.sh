@@ -18,4 +18,5 @@ $sudo mariadb -e "
   CREATE USER IF NOT EXISTS 'pos'@'127.0.0.1' IDENTIFIED BY 'pos';
   GRANT ALL ON pos_test.* TO 'pos'@'localhost', 'pos'@'127.0.0.1';
   GRANT ALL ON pos_example.* TO 'pos'@'localhost', 'pos'@'127.0.0.1';"
+dotnet build example/Example.vbproj
 dotnet test tests/POSConvertDataFromMPOS.Tests.vbproj

@@ -9,11 +9,6 @@ Imports Converter = POSConvertDataFromMPOS.POSConvertDataFromMPOS
 ''' </summary>
 Public Class RetrieveSaleTests
 
-    Private Shared Sub UploadDay(ByVal conn As MySqlConnection, ByVal upload As POSData_EndDaySaleTransaction)
-        Dim resultText As String = ""
-        Assert.True(Converter.InsertAllSaleDataInOneDayFromMPOSInToDB(New CDBUtil, conn, upload, ShopID, False, resultText), resultText)
-    End Sub
-
     <Fact>
     Public Sub AStoredDayReadsBackWithNestedOrderLines()
         Using conn As MySqlConnection = TestDatabase.OpenEmpty()

@@ -1,4 +1,8 @@
+Imports MySql.Data.MySqlClient
+Imports POSMySQL.POSControl
 Imports WebService_mPOS
+Imports Xunit
+Imports Converter = POSConvertDataFromMPOS.POSConvertDataFromMPOS
 
 ''' <summary>
 ''' Small terminal uploads for the tests: shop 1, computer 3, one session a day, receipts paid in
@@ -150,6 +154,14 @@ Friend Module SaleData
         upload.xAryCashInOutTransaction = New List(Of SaleData_CashInOutTransaction)
         Return upload
     End Function
+
+    ''' <summary>
+    ''' Stores the day through the full end-day upload, without replacing a stored day.
+    ''' </summary>
+    Friend Sub UploadDay(ByVal conn As MySqlConnection, ByVal upload As POSData_EndDaySaleTransaction)
+        Dim resultText As String = ""
+        Assert.True(Converter.InsertAllSaleDataInOneDayFromMPOSInToDB(New CDBUtil, conn, upload, ShopID, False, resultText), resultText)
+    End Sub
 
     Friend Function DuringDayUpload(ByVal ParamArray receipts() As SaleData_SaleTransaction) As POSData_SaleTransaction
         Dim upload As New POSData_SaleTransaction

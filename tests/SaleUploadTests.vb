@@ -10,12 +10,6 @@ Imports Converter = POSConvertDataFromMPOS.POSConvertDataFromMPOS
 ''' </summary>
 Public Class SaleUploadTests
 
-    Private Shared Function UploadDay(ByVal conn As MySqlConnection, ByVal upload As POSData_EndDaySaleTransaction) As String
-        Dim resultText As String = ""
-        Assert.True(Converter.InsertAllSaleDataInOneDayFromMPOSInToDB(New CDBUtil, conn, upload, ShopID, False, resultText), resultText)
-        Return resultText
-    End Function
-
     <Fact>
     Public Sub FullEndDayUploadStoresSessionsReceiptsEndRowsAndSummary()
         Using conn As MySqlConnection = TestDatabase.OpenEmpty()

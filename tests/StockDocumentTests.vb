@@ -25,8 +25,7 @@ Public Class StockDocumentTests
             upload.xTableSessionEndDay.iTotalQtyReceipt = 0
             upload.xTableSessionEndDay.fTotalAmountReceipt = 0
         End If
-        Dim resultText As String = ""
-        Assert.True(Converter.InsertAllSaleDataInOneDayFromMPOSInToDB(New CDBUtil, conn, upload, ShopID, False, resultText), resultText)
+        UploadDay(conn, upload)
         Return CInt(Query(conn, "Select TransactionID From OrderTransaction Where TransactionUDDID = 'T-1'").Rows(0)(0))
     End Function
 

@@ -337,7 +337,7 @@ Friend Class ConvertDataMySQL
                 If (hasEndTerminalTable = True) Then
                     sql = "Select Sum(TotalReceipt) as TotalReceipt, Sum(TotalPayPrice) as TotalPayPrice From SessionEndTerminalDetail Where ProductLevelID = " & shopID & " AND SessionDate = " & sessionDate
                     Dim dtSessionEnd As DataTable = dbUtil.List(sql, objCnn, objTrans)
-                    If (dtSessionEnd.Rows.Count = 0) Then
+                    If (dtSessionEnd.Rows.Count = 0) OrElse IsDBNull(dtSessionEnd.Rows(0)("TotalReceipt")) Then
                         totalPayPrice = -1
                         totalReceipt = -1
                     Else

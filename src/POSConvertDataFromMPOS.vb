@@ -1494,10 +1494,11 @@ Public Class POSConvertDataFromMPOS
             ' covers types 1 and 3, row type 2 covers 4, row type 4 covers 5, and row type 3
             ' covers anything other than 1 to 5. Example: with priority rows typed 3, 1, 2, 4 in
             ' that order, a type 6 promotion gets 1, a type 1 gets 2, a type 4 gets 3 and a type 5
-            ' gets 4. discountNo is always written as 0.
+            ' gets 4. A promotion that no row covers gets 0. discountNo is always written as 0.
             For Each pData As WebService_mPOS.SaleTable_OrderPromotion In mposOrderPromotionList
 
                 discountNo = 0
+                calculateOrder = 0
 
                 For i As Integer = 0 To dtDiscountPrioriy.Rows.Count - 1
                     Dim disTypeID As Object = dtDiscountPrioriy.Rows(i)("DiscounTypeID")

@@ -34,6 +34,19 @@ Public Class SaleUploadTests
     End Sub
 
     <Fact>
+    Public Sub AnEndDayUploadWithoutSessionsStoresTheEndDayWithTheUploadedTotals()
+        Using conn As MySqlConnection = TestDatabase.OpenEmpty()
+            Dim upload As POSData_EndDaySaleTransaction = EndDayUpload(SaleDay, NewReceipt("T-1", 1, SaleDay, NewOrder(1, 101, 100)))
+            upload.xAryTableSession.Clear()
+            UploadDay(conn, upload)
+
+            Dim endDay As DataRow = Query(conn, "Select * From SessionEndDayDetail").Rows(0)
+            Assert.Equal(1, CInt(endDay("TotalReceipt")))
+            Assert.Equal(100D, CDec(endDay("TotalPayPrice")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EndDayUploadOfUnsentReceiptsStoresReceiptsAndCashOut()
         Using conn As MySqlConnection = TestDatabase.OpenEmpty()
             Dim upload As POSData_EndDaySaleTransaction = EndDayUpload(SaleDay, NewReceipt("T-1", 1, SaleDay, NewOrder(1, 101, 100)), _

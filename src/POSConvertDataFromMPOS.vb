@@ -92,7 +92,8 @@ Public Class POSConvertDataFromMPOS
         ' The built end-day record carries MinValue and zero totals. This path never runs the
         ' totals check, so the zeros are not compared against anything.
         sessionEndDayDataFromMPOS.dtEndDayDateTime = CStr(Date.MinValue)
-        ' The sale date comes from the session; if it cannot be read, the import stops at 125.
+        ' The sale date comes from the session; if it cannot be read, the shared routine stops
+        ' before writing anything.
         sessionEndDayDataFromMPOS.dtSessionDate = saleDataFromMPOS.xTableSession.dtSessionDate
         sessionEndDayDataFromMPOS.fTotalAmountReceipt = 0
         sessionEndDayDataFromMPOS.iTotalQtyReceipt = 0
@@ -131,7 +132,7 @@ Public Class POSConvertDataFromMPOS
         'Check Session End Terminal Table
         Dim isTableSessionEndTerminalReImportLogExist As Boolean
         ' These existence flags decide later whether end-terminal data is cleared, and whether a
-        ' re-import log row is written at 297 and 306.
+        ' re-import log row is written when old data is cleared.
         Dim isTableSessionEndTerminalExist As Boolean = ConvertDataMySQL.IsTableSessionEndTerminalExist(dbUtil, conn, isTableSessionEndTerminalReImportLogExist)
 
         ' ****** Set Default Data ******
@@ -245,8 +246,8 @@ Public Class POSConvertDataFromMPOS
                     End If
                 End If
 
-                ' The whole day is cleared at 301, so individual transactions and cash-outs need
-                ' no lookup for deletion.
+                ' The whole day is cleared by ClearSaleAndSessionDateInDB below, so individual
+                ' transactions and cash-outs need no lookup for deletion.
                 dtExistTransaction = New DataTable
                 dtExistCashOutTransaction = New DataTable
 
@@ -269,7 +270,7 @@ Public Class POSConvertDataFromMPOS
                 End If
 
                 stepCheck = "Get Exist Transaction Data From Transaction List"
-                ' Rows already stored under the uploaded UDDIDs are deleted at 311 and 312 and
+                ' Rows already stored under the uploaded UDDIDs are deleted below and
                 ' then inserted again. Resending a transaction therefore replaces it instead of
                 ' duplicating it.
                 dtExistTransaction = ConvertDataMySQL.GetExistTransactionFromMPOSTransaction(dbUtil, conn, saleTransactionDataFromMPOS, shopID)
@@ -353,7 +354,7 @@ Public Class POSConvertDataFromMPOS
         ' Insert Or Update Data
         stepCheck = "Insert Data To Database"
         ' Serializable isolation. Every delete and insert below runs in this transaction, so any
-        ' exception undoes the whole import except the ID reservation at 281.
+        ' exception undoes the whole import except the ID reservation above.
         Dim transConn As MySqlTransaction = conn.BeginTransaction(IsolationLevel.Serializable)
 
         Try
@@ -532,7 +533,7 @@ Public Class POSConvertDataFromMPOS
                     ' Transaction
                     Dim tData As DataFromMPOS_OrderTransactionInfo = transactionSaleList(icount)
                     ' Conversion numbered the transactions 1, 2, 3 in upload order; this moves
-                    ' them into the block reserved at 281. With a reserved start of 500 they
+                    ' them into the block reserved above. With a reserved start of 500 they
                     ' become 500, 501 and 502. Every child row appended below uses this rebased
                     ' ID, so it must be set before any Append.
                     tData.TransactionID = currentTransactionID + tData.TransactionID - 1
@@ -767,7 +768,7 @@ Public Class POSConvertDataFromMPOS
 
                         ' Transaction
                         Dim tData As DataFromMPOS_CashOutTransactionInfo = cashOutTransactionList(icount)
-                        ' Same rebasing as at 445: start plus running number minus one.
+                        ' Same rebasing as for sale transactions: start plus running number minus one.
                         tData.TransactionID = currentTransactionID + tData.TransactionID - 1
 
                         insertCashOutTransactionQuery.Append(ConvertDataMySQL.StringForCashOutTransaction(tData.TransactionID, tData.ComputerID, tData.CashOutUDDID, _
@@ -1020,8 +1021,8 @@ Public Class POSConvertDataFromMPOS
                 foundRows = dt.Select("TransactionUDDID = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(tData.xOrderTransaction.szUDID) & "'")
 
                 If foundRows.Length > 0 Then
-                    ' AcceptChanges drops the deleted row from Rows, so the count at 908 and the
-                    ' loop there no longer see it.
+                    ' AcceptChanges drops the deleted row from Rows, so the count and the loop
+                    ' below no longer see it.
                     foundRows(0).Delete()
                     dt.AcceptChanges()
                 End If
@@ -1110,7 +1111,7 @@ Public Class POSConvertDataFromMPOS
             If sessionDataFromMPOSList.Count = 1 Then
                 sData = sessionDataFromMPOSList(0)
                 ' Only the single-session case normalizes a missing UUID. In the other cases a
-                ' Nothing UUID still compares equal to "" at 994, because VB string comparison
+                ' Nothing UUID still compares equal to "" below, because VB string comparison
                 ' treats Nothing as empty.
                 If sData.szSessionUUID Is Nothing Then sData.szSessionUUID = ""
 
@@ -1176,7 +1177,7 @@ Public Class POSConvertDataFromMPOS
                 End If
 
                 ' This list maps the terminal's session ID to the POS session ID. Every
-                ' transaction and cash-out uses it at 1190 and 1625.
+                ' transaction and cash-out converted below is mapped through it.
                 sessionInfoList.Add(DataFromMPOS_SessionInfo.NewMPOSSessionInfo(sessionID, sData.iComputerID, sData.iSessionID, sData.szSessionUUID, isExist))
 
             Next
@@ -1186,8 +1187,8 @@ Public Class POSConvertDataFromMPOS
             ' Convert Data
             Dim currentTransactionID As Integer = 1
 
-            ' Transactions are numbered from 1 in upload order; the real IDs are assigned at 445
-            ' once the block is reserved.
+            ' Transactions are numbered from 1 in upload order; the real IDs are assigned in
+            ' InsertSaleDataFromMPOSInToDB once the block is reserved.
             Dim transData As DataFromMPOS_OrderTransactionInfo
             For Each tData As WebService_mPOS.SaleData_SaleTransaction In saleDataFromMPOSList
 
@@ -1216,7 +1217,7 @@ Public Class POSConvertDataFromMPOS
 
                 Else ' No Question Data
 
-                    ' An empty list keeps the question loop at 604 from meeting Nothing.
+                    ' An empty list keeps the insert's question loop from meeting Nothing.
                     transData.QuestionList = New List(Of DataFromMPOS_QuestionDetailInfo)
 
                 End If
@@ -1238,8 +1239,8 @@ Public Class POSConvertDataFromMPOS
                 ' Convert Data
                 currentTransactionID = 1
 
-                ' Cash-outs restart numbering at 1 and are rebased at 663 against their own
-                ' sequence.
+                ' Cash-outs restart numbering at 1 and are rebased in InsertSaleDataFromMPOSInToDB
+                ' against their own sequence.
                 Dim coTrans As DataFromMPOS_CashOutTransactionInfo
                 For Each cData As WebService_mPOS.SaleData_CashInOutTransaction In cashOutDataFromMPOSList
 
@@ -1587,8 +1588,8 @@ Public Class POSConvertDataFromMPOS
 
                 For icount As Integer = 0 To transInfo.PayByVoucherList.Count - 1
 
-                    ' The For bound was fixed at the original count, but entries can be removed at
-                    ' 1408. Decrementing icount makes the next pass revisit the index the
+                    ' The For bound was fixed at the original count, but entries can be removed
+                    ' below. Decrementing icount makes the next pass revisit the index the
                     ' following entry moved into. This check ends the loop once icount reaches the
                     ' shrunken count. With two entries and the first removed, the pass with icount
                     ' = 1 sees Count = 1 and stops.
@@ -1605,7 +1606,7 @@ Public Class POSConvertDataFromMPOS
                             payByVouData.VoucherID = 1
                             payByVouData.VoucherTypeID = CInt(rData(0)("VoucherTypeID"))
                             ' The stored coupon number gets "/1" appended, matching VoucherID 1
-                            ' set above. The lookup at 1379 ran on the bare header, before the
+                            ' set above. The voucher lookup above ran on the bare header, before the
                             ' suffix was added.
                             payByVouData.CouponVoucherNo = payByVouData.CouponVoucherNo & "/1"
                             payByVouData.ReuseCoupon = CInt(rData(0)("ReuseCoupon"))
@@ -1636,8 +1637,8 @@ Public Class POSConvertDataFromMPOS
                             Next
                         Else
                             ' A coupon or voucher whose header has no row in the voucher detail
-                            ' table is dropped from the pay-by-voucher list. The linking loop at
-                            ' 1396 is not run for it.
+                            ' table is dropped from the pay-by-voucher list. The linking loop above
+                            ' is not run for it.
                             transInfo.PayByVoucherList.RemoveAt(icount)
                             ' Step back so the entry that shifted into this index is examined on
                             ' the next pass.
@@ -1853,7 +1854,7 @@ Public Class POSConvertDataFromMPOS
 
         ' --- Set Transaction Part -----
         Dim posTrans As New DataFromMPOS_CashOutTransactionInfo
-        ' A cash-out gets a running number 1, 2, 3 here, rebased at 663.
+        ' A cash-out gets a running number 1, 2, 3 here, rebased when it is inserted.
         posTrans.TransactionID = currentTransactionID
         posTrans.ComputerID = mposCashOutTrans.iCompID
 
@@ -2097,7 +2098,7 @@ Public Class POSConvertDataFromMPOS
                                                     transInfo.OrderCommentDetailList)
             Case 15
                 ' A priced comment is stored as an ordinary product (type 0) in OrderDetail. Its
-                ' status was computed at 1778 while the type was still 15, so the zero-price rule
+                ' status was computed above while the type was still 15, so the zero-price rule
                 ' for types 0, 1 and 7 never applies to it.
                 comOData.ProductSetType = 0
                 transInfo.OrderDetailList.Add(comOData)
@@ -2272,7 +2273,8 @@ Public Class POSConvertDataFromMPOS
 
     ''' <summary>
     ''' Adds one order's retail price, discount, sale price and quantity to the receipt totals
-    ''' zeroed at 1424. It is called once per order, after that order's promotions are applied.
+    ''' zeroed in ConvertMPOSOrderToPOSOrder. It is called once per order, after that order's
+    ''' promotions are applied.
     ''' </summary>
     Private Shared Sub UpdateTransactionSalePrice(ByVal oData As DataFromMPOS_OrderDetailInfo, ByRef transInfo As DataFromMPOS_OrderTransactionInfo)
 
@@ -2442,7 +2444,7 @@ Public Class POSConvertDataFromMPOS
                             End If
 
                             ' The running remainders shrink by each share handed out; the final
-                            ' child receives what is left at 2076.
+                            ' child receives what is left.
                             pData.ParentSalePriceLeft = pData.ParentSalePriceLeft - commissionPrice
                             pData.ParentSalePriceVATLeft = pData.ParentSalePriceVATLeft - commissionPriceVAT
 
@@ -3053,7 +3055,7 @@ Public Class POSConvertDataFromMPOS
             ' ************ Prepare Data For Normal Sale Stock Document ****************
             stepCheck = "Prepare Data For ReCreate Sale Stock Document For Normal Sale"
             If isShowLog Then POSDBSQLFront.POSUtilSQL.InsertErrorDetail(dbUtil, conn, stepCheck)
-            ' Normal sale documents use type 20, as passed to the create step at 2656.
+            ' Normal sale documents use type 20, as passed to the create step below.
             TransferTransAndGenSaleDoc.POSTransferTransactionAndGenerateSaleDocument.PrepareDataForReCreateSaleMaterialStockDocumentForOneDayOneShopForDocument( _
                                                                                                 dbUtil, conn, _
                                                                                                 shopID, _

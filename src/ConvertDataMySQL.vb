@@ -47,7 +47,7 @@ Friend Class ConvertDataMySQL
 
         Dim sql As String = "Show Fields From SessionEndTerminal_ReimportLog "
         Try
-            Dim dt As DataTable = dbUtil.List(sql, objCnn)
+            dbUtil.List(sql, objCnn)
             isTableEndTerminalLogExist = True
         Catch ex As Exception
             isTableEndTerminalLogExist = False
@@ -55,7 +55,7 @@ Friend Class ConvertDataMySQL
 
         sql = "Show Fields From SessionEndTerminalDetail "
         Try
-            Dim dt As DataTable = dbUtil.List(sql, objCnn)
+            dbUtil.List(sql, objCnn)
             Return True
         Catch ex As Exception
             Return False
@@ -1255,8 +1255,7 @@ Friend Class ConvertDataMySQL
     Public Shared Function GetTransactionFieldData(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As DataTable
 
         Dim sql As String = "Show Fields From OrderTransactionFront "
-        Dim dt As DataTable = dbUtil.List(sql, objCnn)
-        Return dt
+        Return dbUtil.List(sql, objCnn)
 
     End Function
 

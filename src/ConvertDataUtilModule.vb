@@ -47,7 +47,7 @@ Module ConvertDataUtilModule
         Dim dtCommentDataWithPrice As DataTable
         Dim rowX As DataRow()
         Dim saleOrderData As WebService_mPOS.SaleTable_OrderDetail
-        Dim isCorrectData As Boolean
+        Dim isTopLevelLine As Boolean
         Dim pOrderDetailID As Integer
         Dim saleDateText As String
         Dim stepText As String = ""
@@ -233,22 +233,22 @@ Module ConvertDataUtilModule
                 ' OrderDetailID values are not carried over for order lines.
                 pOrderDetailID = 1
                 For i = 0 To rowX.Length - 1
-                    isCorrectData = True
-                    'Check Void Comment
-                    Dim orderVoid As DataRow()
+                    isTopLevelLine = True
+                    'Check Set Child Or Priced Comment
+                    Dim nestedLineRows As DataRow()
                     ' Rows that are a set child of another line, or a priced comment attached to
                     ' another line, are skipped here. They are emitted nested under their parent
                     ' below, so only the remaining rows become top-level order lines.
-                    orderVoid = dtOrderLink.Select("TransactionID = " & saleTrans.xOrderTransaction.iTransactionID & " AND " & "ComputerID = " & saleTrans.xOrderTransaction.iComputerID & " AND OrderDetailID = " & rowX(i)("OrderDetailID"))
-                    If (orderVoid.Length <> 0) Then
-                        isCorrectData = False
+                    nestedLineRows = dtOrderLink.Select("TransactionID = " & saleTrans.xOrderTransaction.iTransactionID & " AND " & "ComputerID = " & saleTrans.xOrderTransaction.iComputerID & " AND OrderDetailID = " & rowX(i)("OrderDetailID"))
+                    If (nestedLineRows.Length <> 0) Then
+                        isTopLevelLine = False
                     Else
-                        orderVoid = dtCommentDataWithPrice.Select("TransactionID = " & saleTrans.xOrderTransaction.iTransactionID & " AND " & "ComputerID = " & saleTrans.xOrderTransaction.iComputerID & " AND OrderDetailID = " & rowX(i)("OrderDetailID"))
-                        If (orderVoid.Length <> 0) Then
-                            isCorrectData = False
+                        nestedLineRows = dtCommentDataWithPrice.Select("TransactionID = " & saleTrans.xOrderTransaction.iTransactionID & " AND " & "ComputerID = " & saleTrans.xOrderTransaction.iComputerID & " AND OrderDetailID = " & rowX(i)("OrderDetailID"))
+                        If (nestedLineRows.Length <> 0) Then
+                            isTopLevelLine = False
                         End If
                     End If
-                    If (isCorrectData = True) Then
+                    If (isTopLevelLine = True) Then
                         saleOrderData = New WebService_mPOS.SaleTable_OrderDetail
                         saleOrderData.iTransactionID = rowX(i)("TransactionID")
                         saleOrderData.iComputerID = rowX(i)("ComputerID")

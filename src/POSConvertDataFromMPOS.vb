@@ -208,7 +208,7 @@ Public Class POSConvertDataFromMPOS
 
         Dim dtExistTransaction As DataTable
         Dim dtExistCashOutTransaction As DataTable
-        Dim dtFirstData As DataTable
+        Dim dtTransField As DataTable
 
         Dim errorText As String
 
@@ -334,7 +334,7 @@ Public Class POSConvertDataFromMPOS
 
         ' Read once and handed to both the per-row text builder and the group insert for every
         ' batch.
-        dtFirstData = ConvertDataMySQL.GetTransactionFieldData(dbUtil, conn)
+        dtTransField = ConvertDataMySQL.GetTransactionFieldData(dbUtil, conn)
 
         ' The database server's clock, not the local one, stamps every row of this import and the
         ' session sale summary.
@@ -435,7 +435,7 @@ Public Class POSConvertDataFromMPOS
                         ' multi-row insert. The empty check above keeps an empty list from being
                         ' sent.
                         insertOther = Mid(insertOther, 1, Len(insertOther) - 2)
-                        ConvertDataMySQL.InsertGroupOfOrderTransaction(dbUtil, conn, transConn, dtFirstData, insertOther)
+                        ConvertDataMySQL.InsertGroupOfOrderTransaction(dbUtil, conn, transConn, dtTransField, insertOther)
                     End If
 
                     stepCheck = "Insert Payment To Database"
@@ -538,7 +538,7 @@ Public Class POSConvertDataFromMPOS
                     ' ID, so it must be set before any Append.
                     tData.TransactionID = currentTransactionID + tData.TransactionID - 1
 
-                    insertManyQuery.Append(ConvertDataMySQL.StringForOrderTransaction(dtFirstData, _
+                    insertManyQuery.Append(ConvertDataMySQL.StringForOrderTransaction(dtTransField, _
                                                                                       tData.TransactionID, _
                                                                                       tData.ComputerID, _
                                                                                       tData.OpenTimeString, _
@@ -1584,7 +1584,7 @@ Public Class POSConvertDataFromMPOS
                 couponVoucherStr = Mid(couponVoucherStr, 1, Len(couponVoucherStr) - 2)
 
 
-                Dim cData As DataTable = ConvertDataMySQL.GetCouponVoucherDetail(dbUtil, conn, couponVoucherStr)
+                Dim dtVoucherDetail As DataTable = ConvertDataMySQL.GetCouponVoucherDetail(dbUtil, conn, couponVoucherStr)
 
                 For icount As Integer = 0 To transInfo.PayByVoucherList.Count - 1
 
@@ -1598,7 +1598,7 @@ Public Class POSConvertDataFromMPOS
                     Else
                         Dim payByVouData As DataFromMPOS_PayByVoucherInfo = transInfo.PayByVoucherList(icount)
 
-                        Dim rData() As DataRow = cData.Select("VoucherHeader = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(If(payByVouData.CouponVoucherNo, "")) & "'")
+                        Dim rData() As DataRow = dtVoucherDetail.Select("VoucherHeader = '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(If(payByVouData.CouponVoucherNo, "")) & "'")
 
                         If rData.Length <> 0 Then
 
@@ -2206,7 +2206,6 @@ Public Class POSConvertDataFromMPOS
             ' they link to the child's terminal order ID.
             For Each cm As WebService_mPOS.POSData_CommentInfo In mposOrderInFlex.xListCommentInfo
 
-                Dim comOData As New DataFromMPOS_OrderDetailInfo
                 ' Convert Comment
                 ConvertMPOSCommentIntoOrderList(cm, flData, currentOrderID, transInfo)
 

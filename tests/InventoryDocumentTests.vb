@@ -5,7 +5,7 @@ Imports Xunit
 Imports Converter = POSConvertDataFromMPOS.POSConvertDataFromMPOS
 
 ''' <summary>
-''' Job 4: stock documents uploaded by the terminal. Materials 101 and 102 are counted in pieces
+''' Stock documents uploaded by the terminal. Materials 101 and 102 are counted in pieces
 ''' (unit 1); unit 2 is a box of 12 pieces. The shop's next document ID is 900.
 ''' </summary>
 Public Class InventoryDocumentTests

@@ -5,7 +5,7 @@ Imports Xunit
 Imports Converter = POSConvertDataFromMPOS.POSConvertDataFromMPOS
 
 ''' <summary>
-''' Jobs 6 and 7: a stored day read back into the terminal's structure.
+''' A stored day read back into the terminal's structure.
 ''' </summary>
 Public Class RetrieveSaleTests
 

@@ -5,7 +5,7 @@ Imports Xunit
 Imports Converter = POSConvertDataFromMPOS.POSConvertDataFromMPOS
 
 ''' <summary>
-''' Jobs 1 to 3: the full end-day upload, the end-day upload of unsent receipts and the upload
+''' The full end-day upload, the end-day upload of unsent receipts and the upload
 ''' during the day, and the rules they rest on.
 ''' </summary>
 Public Class SaleUploadTests

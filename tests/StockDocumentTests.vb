@@ -5,7 +5,7 @@ Imports Xunit
 Imports Converter = POSConvertDataFromMPOS.POSConvertDataFromMPOS
 
 ''' <summary>
-''' Job 5: stock documents built for one sale stored through the full end-day upload.
+''' Stock documents built for one sale stored through the full end-day upload.
 ''' </summary>
 Public Class StockDocumentTests
 
